@@ -545,7 +545,7 @@ Public Class Form1
 
     End Function
 
-    Private Sub ESRIMAP_OnMouseDown(ByVal sender As System.Object, ByVal e As ESRI.ArcGIS.Controls.IMapControlEvents2_OnMouseDownEvent)
+    Private Sub ESRIMAP_OnMouseDown(ByVal sender As System.Object, ByVal e As ESRI.ArcGIS.Controls.IMapControlEvents2_OnMouseDownEvent) Handles ESRIMAP.OnMouseDown
 
 
         ' Button value 4 is the middle button.
@@ -561,7 +561,7 @@ Public Class Form1
     ''' the width and ViewSize is the height. For example, origin (100,200), width 50 and size 40
     ''' give (75,180)–(125,220).
     ''' </summary>
-    Private Sub VD_DrawAfter(ByVal sender As System.Object, ByVal e As AxVDProLib5._DVdrawEvents_DrawAfterEvent)
+    Private Sub VD_DrawAfter(ByVal sender As System.Object, ByVal e As AxVDProLib5._DVdrawEvents_DrawAfterEvent) Handles VD.DrawAfter
 
         If extent Is Nothing Then
             extent = New Envelope
