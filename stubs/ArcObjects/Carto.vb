@@ -90,11 +90,8 @@ Namespace ESRI.ArcGIS.Controls
 
         Public Property OcxState As AxHost.State
 
-        Public Sub BeginInit() Implements ISupportInitialize.BeginInit
-        End Sub
-
-        Public Sub EndInit() Implements ISupportInitialize.EndInit
-        End Sub
+        Public Sub BeginInit() Implements ISupportInitialize.BeginInit : End Sub
+        Public Sub EndInit() Implements ISupportInitialize.EndInit : End Sub
 
         Public ReadOnly Property LayerCount As Integer
             Get
@@ -185,11 +182,8 @@ Namespace ESRI.ArcGIS.Controls
 
         Public Property OcxState As AxHost.State
 
-        Public Sub BeginInit() Implements ISupportInitialize.BeginInit
-        End Sub
-
-        Public Sub EndInit() Implements ISupportInitialize.EndInit
-        End Sub
+        Public Sub BeginInit() Implements ISupportInitialize.BeginInit : End Sub
+        Public Sub EndInit() Implements ISupportInitialize.EndInit : End Sub
 
         Public Sub SetBuddyControl(ByVal buddy As Object)
             Dim map As AxMapControl = buddy
@@ -207,10 +201,7 @@ Namespace ESRI.ArcGIS.Controls
 
         Public Property OcxState As AxHost.State
 
-        Public Sub BeginInit() Implements ISupportInitialize.BeginInit
-        End Sub
-
-        Public Sub EndInit() Implements ISupportInitialize.EndInit
-        End Sub
+        Public Sub BeginInit() Implements ISupportInitialize.BeginInit : End Sub
+        Public Sub EndInit() Implements ISupportInitialize.EndInit : End Sub
     End Class
 End Namespace

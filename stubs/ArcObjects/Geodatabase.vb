@@ -12,8 +12,7 @@ Namespace ESRI.ArcGIS.esriSystem
     Public Class AoInitialize
         Implements IAoInitialize
 
-        Public Sub Shutdown() Implements IAoInitialize.Shutdown
-        End Sub
+        Public Sub Shutdown() Implements IAoInitialize.Shutdown : End Sub
     End Class
 End Namespace
 
@@ -153,11 +152,7 @@ Namespace ESRI.ArcGIS.Geodatabase
             Values(0) = oid
         End Sub
 
-        Public ReadOnly Property HasOID As Boolean Implements IRow.HasOID
-            Get
-                Return True
-            End Get
-        End Property
+        Public ReadOnly Property HasOID As Boolean = True Implements IRow.HasOID
 
         Public ReadOnly Property OID As Integer Implements IRow.OID
             Get
@@ -221,7 +216,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Friend ReadOnly FieldList As New List(Of FieldClass) From {
             New FieldClass With {.Name = "OBJECTID", .Type = esriFieldType.esriFieldTypeOID},
             New FieldClass With {.Name = "SHAPE", .Type = esriFieldType.esriFieldTypeGeometry}}
-        Friend ReadOnly Rows As New List(Of Feature)
+        Private ReadOnly Rows As New List(Of Feature)
 
         Friend Sub New(ByVal path As String)
             FilePath = path
@@ -413,7 +408,7 @@ Namespace ESRI.ArcGIS.DataSourcesGDB
     Friend Class FileGDBWorkspace
         Implements Geodatabase.IWorkspace, Geodatabase.IFeatureWorkspace, Geodatabase.IEnumDataset, Geodatabase.IEnumDatasetName
         Private ReadOnly Folder As String
-        Private Pending As New Queue(Of Geodatabase.FeatureClass)
+        Private ReadOnly Pending As New Queue(Of Geodatabase.FeatureClass)
 
         Friend Sub New(ByVal folder As String)
             Me.Folder = folder

@@ -43,11 +43,7 @@ Namespace ESRI.ArcGIS.Geometry
         Public Property Y As Double Implements IPoint.Y
         Public Property Z As Double Implements IPoint.Z
 
-        Public ReadOnly Property GeometryType As esriGeometryType Implements IGeometry.GeometryType
-            Get
-                Return esriGeometryType.esriGeometryPoint
-            End Get
-        End Property
+        Public ReadOnly Property GeometryType As esriGeometryType = esriGeometryType.esriGeometryPoint Implements IGeometry.GeometryType
     End Class
 
     Public Class Envelope
@@ -61,11 +57,7 @@ Namespace ESRI.ArcGIS.Geometry
             Me.YMax = YMax
         End Sub
 
-        Public ReadOnly Property GeometryType As esriGeometryType Implements IGeometry.GeometryType
-            Get
-                Return esriGeometryType.esriGeometryEnvelope
-            End Get
-        End Property
+        Public ReadOnly Property GeometryType As esriGeometryType = esriGeometryType.esriGeometryEnvelope Implements IGeometry.GeometryType
 
         ''' <summary>An envelope that covers nothing, and grows with Include.</summary>
         Friend Shared Function Empty() As Envelope
@@ -101,11 +93,7 @@ Namespace ESRI.ArcGIS.Geometry
         Implements IPointCollection, IGeometry
         Friend ReadOnly Points As New List(Of IPoint)
 
-        Public Overridable ReadOnly Property GeometryType As esriGeometryType Implements IGeometry.GeometryType
-            Get
-                Return esriGeometryType.esriGeometryPolyline
-            End Get
-        End Property
+        Public Overridable ReadOnly Property GeometryType As esriGeometryType = esriGeometryType.esriGeometryPolyline Implements IGeometry.GeometryType
 
         Public ReadOnly Property PointCount As Integer Implements IPointCollection.PointCount
             Get
@@ -128,11 +116,7 @@ Namespace ESRI.ArcGIS.Geometry
     Friend Class Ring
         Inherits Polyline
 
-        Public Overrides ReadOnly Property GeometryType As esriGeometryType
-            Get
-                Return esriGeometryType.esriGeometryRing
-            End Get
-        End Property
+        Public Overrides ReadOnly Property GeometryType As esriGeometryType = esriGeometryType.esriGeometryRing
     End Class
 
     ''' <summary>A polygon of rings, holes included; as a point collection it holds every ring's points.</summary>
@@ -140,11 +124,7 @@ Namespace ESRI.ArcGIS.Geometry
         Implements IPointCollection, IGeometryCollection, IGeometry
         Friend ReadOnly Rings As New List(Of Ring)
 
-        Public ReadOnly Property GeometryType As esriGeometryType Implements IGeometry.GeometryType
-            Get
-                Return esriGeometryType.esriGeometryPolygon
-            End Get
-        End Property
+        Public ReadOnly Property GeometryType As esriGeometryType = esriGeometryType.esriGeometryPolygon Implements IGeometry.GeometryType
 
         Public ReadOnly Property PointCount As Integer Implements IPointCollection.PointCount
             Get

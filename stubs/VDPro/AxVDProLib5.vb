@@ -31,10 +31,7 @@ Namespace AxVDProLib5
             Drawn()
         End Sub
 
-        Public Sub BeginInit() Implements ISupportInitialize.BeginInit
-        End Sub
-
-        Public Sub EndInit() Implements ISupportInitialize.EndInit
-        End Sub
+        Public Sub BeginInit() Implements ISupportInitialize.BeginInit : End Sub
+        Public Sub EndInit() Implements ISupportInitialize.EndInit : End Sub
     End Class
 End Namespace
