@@ -162,15 +162,15 @@ Public Class Form1
                     blk = VD.ActiveDocument.Blocks.Add("_tmp_" & lyr.Name, New Object() {0, 0})
                     blk.AddCircle(New Object() {0, 0}, 1.0#)
 
-                    ' FOID comes first. The field names here are compared case-sensitively, unlike
-                    ' in AddXProperties.
+                    ' FOID comes first. The field names here are compared in upper case, as in
+                    ' AddXProperties.
                     blk.XProperties.AddXProperty("FOID", VDProLib5.VdConstXPropType.vdText, "")
 
                     For j As Integer = 0 To tbl.Fields.FieldCount - 1
                         Dim sField As String = tbl.Fields.Field(j).Name
-                        Select Case sField
+                        Select Case sField.ToUpper
                             Case "FOID"
-                            Case "SHAPE_Area", "SHAPE_Length" 'Ignore these..
+                            Case "SHAPE", "SHAPE_AREA", "SHAPE_LENGTH" 'Ignore these..
                             Case Else
                                 blk.XProperties.AddXProperty(sField, VDProLib5.VdConstXPropType.vdText, "")
                         End Select
@@ -525,6 +525,7 @@ Public Class Form1
                     ' moves on.
                     fcur = FC.Search(qf, False)
                     feat = fcur.NextFeature
+                    If Runtime.InteropServices.Marshal.IsComObject(fcur) Then Runtime.InteropServices.Marshal.ReleaseComObject(fcur)
                     If Not feat Is Nothing Then
                         giUpdatedFeatures += 1
                         Return feat

@@ -88,6 +88,7 @@ Public Class JobTests
         Dim helper As New MapControlHelper With {.MapControl = map}
         Dim names = Function() Enumerable.Range(0, map.LayerCount).Select(Function(i) map.Layer(i).Name).ToArray()
         helper.OpenWorkspace(MakeGdb())
+        Assert.Throws(Of ArgumentException)(Sub() helper.OpenWorkspace(IO.Path.Combine(Dir, "none.gdb")))
         Assert.Equal({"Parks", "Roads", "Wells"}, names())
         Dim toc As New ESRI.ArcGIS.Controls.AxTOCControl
         toc.SetBuddyControl(map)

@@ -128,8 +128,10 @@ Namespace Brimeto.TPS.Tools
                     Case ".mxd"
                         ESRIMap.LoadMxFile(FileName)
 
-                    ' Any other path is treated as a file geodatabase.
+                    ' Any other path is treated as a file geodatabase. One that is not is refused, so
+                    ' no earlier workspace's layers are added again.
                     Case Else
+                        If Not New FileGDBWorkspaceFactoryClass().IsWorkspace(FileName) Then Throw New ArgumentException("Not a file geodatabase: " & FileName)
                         Dim work As ESRIHelper.WorkspaceHelper
                         work = New ESRIHelper.WorkspaceHelper
                         work.OpenWorkspace(FileName, CLng(ESRIMap.Handle))
