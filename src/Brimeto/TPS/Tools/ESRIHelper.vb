@@ -94,7 +94,7 @@ Namespace Brimeto.TPS.Tools
                 End Set
             End Property
 
-            Public Sub OpynLyr(ByVal FileName As String)
+            Public Sub OpenLyr(ByVal FileName As String)
                 If File.Exists(FileName) Then
                     ' Load errors are swallowed, so a bad file leaves the map unchanged.
                     Try
