@@ -290,7 +290,7 @@ Public Class Form1
                                ByVal row As IRow)
 
         Dim sVal As String
-        Dim sType As String
+        Dim sField As String
         ' The object ID seeds FOID. A real FOID field later overwrites it, but only when that
         ' field is non-empty.
         If row.HasOID Then
@@ -302,11 +302,11 @@ Public Class Form1
         For I As Integer = 0 To row.Fields.FieldCount - 1
             ' Field names are uppercased, so an OBJECTID field comes through as the "OBJECTID"
             ' property that FindESRI reads back.
-            sType = row.Fields.Field(I).Name.ToUpper
+            sField = row.Fields.Field(I).Name.ToUpper
             sVal = row.Value(I).ToString
 
 
-            Select Case sType
+            Select Case sField
                 Case "SHAPE"
                 Case "SHAPE_AREA"
                 Case "SHAPE_LENGTH"
@@ -315,7 +315,7 @@ Public Class Form1
                         fig.XProperties.FindName("FOID").Value = sVal
                     End If
                 Case Else
-                    fig.XProperties.AddXProperty(sType, VDProLib5.VdConstXPropType.vdText, sVal)
+                    fig.XProperties.AddXProperty(sField, VDProLib5.VdConstXPropType.vdText, sVal)
             End Select
 
         Next

@@ -109,13 +109,13 @@ Namespace Brimeto.TPS.Tools
             Public Sub OpenWorkspace(ByVal FileName As String)
                 Dim Lyfile As LayerFile
                 Lyfile = New LayerFileClass
-                Dim CurrentDirectory As String
+                Dim Extension As String
 
 
-                ' Holds the lower-cased extension, so ".LYR" and ".lyr" both match.
-                CurrentDirectory = Path.GetExtension(FileName).ToLower
+                ' Lower-cased, so ".LYR" and ".lyr" both match.
+                Extension = Path.GetExtension(FileName).ToLower
 
-                Select Case CurrentDirectory
+                Select Case Extension
                     Case ".lyr"
                         ' A .lyr file that is not a valid layer file is ignored.
                         If CType(Lyfile, ILayerFile).IsLayerFile(FileName) Then
