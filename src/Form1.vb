@@ -204,7 +204,6 @@ Public Class Form1
 
         Dim iCount As Integer = 0
         Dim row As IRow = crsr.NextRow
-        Dim oMainFigure As VDProLib5.vdFigure = Nothing
         Dim feat As IFeature
 
         While Not row Is Nothing
@@ -366,7 +365,6 @@ Public Class Form1
     Private Sub MatchVDLayertoESRIFClass(ByVal VDlyr As VDProLib5.vdLayer, _
                                          ByVal ESRIFC As IFeatureClass)
 
-        Dim tbl As ITable = ESRIFC
         Dim feat As IFeature = Nothing
         Dim iIndex As Integer
         Dim filter As VDProLib5.vdFilterObject = VD.ActiveDocument.Selections.CreateFilter(New Object, New Object() {VDlyr.LayerName})
@@ -427,7 +425,6 @@ Public Class Form1
                         geom = iPg
                     End If
                     If Not pts Is Nothing Then
-                        Dim dpts As IPointCollection = CType(feat.Shape, IPointCollection)
                         Dim i As Integer = 0
                         While i < pl.GetNumVerticies
                             Dim vt As Object = pl.GetVertexAt(i)
@@ -476,7 +473,6 @@ Public Class Form1
         'Designed to take a figure, extract the OBJECTID xproperty and find the corresponding feature in the feature class.
 
         Dim feat As Feature = Nothing
-        Dim feat2 As Feature
 
         ' A missing, non-numeric or non-positive OBJECTID skips this lookup. If GetFeature throws
         ' for an unknown ID, the FOID lookup is tried next.
@@ -525,7 +521,7 @@ Public Class Form1
                     ' moves on.
                     fcur = FC.Search(qf, False)
                     feat = fcur.NextFeature
-                    If Runtime.InteropServices.Marshal.IsComObject(fcur) Then Runtime.InteropServices.Marshal.ReleaseComObject(fcur)
+                    If Marshal.IsComObject(fcur) Then Marshal.ReleaseComObject(fcur)
                     If Not feat Is Nothing Then
                         giUpdatedFeatures += 1
                         Return feat

@@ -73,7 +73,7 @@ Namespace Brimeto.TPS.Tools
 
                 fldEdt.Name = FieldName
                 fldEdt.Type = esriFieldType.esriFieldTypeString
-                ftrClass.AddField(CType(fld, IField))
+                ftrClass.AddField(fld)
             End Sub
         End Class
 
@@ -118,7 +118,7 @@ Namespace Brimeto.TPS.Tools
                 Select Case Extension
                     Case ".lyr"
                         ' A .lyr file that is not a valid layer file is ignored.
-                        If CType(Lyfile, ILayerFile).IsLayerFile(FileName) Then
+                        If Lyfile.IsLayerFile(FileName) Then
                             ESRIMap.AddLayerFromFile(FileName)
 
                             Lyfile = Nothing
