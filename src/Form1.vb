@@ -133,7 +133,7 @@ Public Class Form1
 
         sp = New SpatialFilter
         sp.Geometry = extent
-        sp.SpatialRel = 1 ' esriSpatialRelIntersects
+        sp.SpatialRel = esriSpatialRelEnum.esriSpatialRelIntersects
 
         For i As Integer = 0 To lCount
 

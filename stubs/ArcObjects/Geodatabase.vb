@@ -29,6 +29,10 @@ Namespace ESRI.ArcGIS.Geodatabase
         esriDTFeatureClass
     End Enum
 
+    Public Enum esriSpatialRelEnum
+        esriSpatialRelIntersects = 1
+    End Enum
+
     Public Interface IField
         ReadOnly Property Name As String
         ReadOnly Property Editable As Boolean
@@ -89,7 +93,7 @@ Namespace ESRI.ArcGIS.Geodatabase
     Public Class SpatialFilter
         Inherits QueryFilter
         Public Property Geometry As IGeometry
-        Public Property SpatialRel As Integer
+        Public Property SpatialRel As esriSpatialRelEnum
     End Class
 
     Public Interface ITable
